@@ -2,6 +2,7 @@ Namespace ASP
 <System.Runtime.CompilerServices.CompilerGlobalScope>
 Public Class mrd_mrdajaxrequest_aspx
 Inherits Global.MRDAjaxRequest
+Implements System.Web.SessionState.IRequiresSessionState
 
     Private Shared __initialized As Boolean
     Private Shared __fileDependencies As Object
