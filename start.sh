@@ -1,11 +1,16 @@
 #!/usr/bin/env bash
 # Starts PostgreSQL (making the role, database and schema when missing), builds the site into src/bin and
 # serves it on http://127.0.0.1:8080: fastcgi-mono-server4 on 127.0.0.1:9000 behind nginx (conf/nginx.conf).
-# Leaves it all running; logs and pid files go to run/.
+# Leaves it all running; logs and pid files go to run/. `./start.sh stop` stops the site's servers.
 set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 cluster=$(ls /etc/postgresql | sort -n | tail -1)
 mkdir -p "$root/run"
+for pid in "$root"/run/*.pid; do
+  [ -f "$pid" ] && kill "$(cat "$pid")" 2>/dev/null && while kill -0 "$(cat "$pid")" 2>/dev/null; do sleep 0.2; done
+  rm -f "$pid"
+done
+[ "${1:-}" = stop ] && exit 0
 
 pg_ctlcluster "$cluster" main status >/dev/null 2>&1 || pg_ctlcluster "$cluster" main start
 as_postgres() { (cd / && su postgres -c "psql -tAc \"$1\""); }
@@ -16,8 +21,6 @@ PGPASSWORD=mrd PGOPTIONS=--client-min-messages=warning \
 
 dotnet build "$root/src/App.vbproj" -nologo -v q
 
-for pid in "$root"/run/*.pid; do [ -f "$pid" ] && kill "$(cat "$pid")" 2>/dev/null; rm -f "$pid"; done
-sleep 1
 nohup fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 > "$root/run/fastcgi.log" 2>&1 &
 echo $! > "$root/run/fastcgi.pid"
 nohup nginx -p "$root" -c conf/nginx.conf > "$root/run/nginx.log" 2>&1 &

@@ -5,7 +5,7 @@ root=$(cd "$(dirname "$0")" && pwd)
 cluster=$(ls /etc/postgresql | sort -n | tail -1)
 pg_ctlcluster "$cluster" main status >/dev/null 2>&1 && pg_was_up=1 || pg_was_up=0
 stop() {
-  for pid in "$root"/run/*.pid; do [ -f "$pid" ] && kill "$(cat "$pid")" 2>/dev/null; rm -f "$pid"; done
+  "$root/start.sh" stop
   [ "$pg_was_up" = 1 ] || pg_ctlcluster "$cluster" main stop
 }
 trap stop EXIT
