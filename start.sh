@@ -6,9 +6,9 @@ set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 cluster=$(ls /etc/postgresql | sort -n | tail -1)
 mkdir -p "$root/run"
-for pid in "$root"/run/*.pid; do
-  [ -f "$pid" ] && kill "$(cat "$pid")" 2>/dev/null && while kill -0 "$(cat "$pid")" 2>/dev/null; do sleep 0.2; done
-  rm -f "$pid"
+for pidfile in "$root"/run/*.pid; do
+  pid=$(cat "$pidfile" 2>/dev/null) && kill "$pid" 2>/dev/null && while kill -0 "$pid" 2>/dev/null; do sleep 0.2; done
+  rm -f "$pidfile"
 done
 [ "${1:-}" = stop ] && exit 0
 
