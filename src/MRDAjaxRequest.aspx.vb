@@ -378,8 +378,8 @@ Public Class MRDAjaxRequest
                 sb.AppendLine("src='../Img/nophoto.png'")
             End If
             sb.AppendLine("style='padding: 4px;border-color: rgb(168, 168, 168);margin-bottom: 5px;height:88px;float:left; margin-right:10px' align='middle'>")
-            sb.AppendLine("<div id='lblPatId' " & "style='color: rgb(255, 0, 41);'" & ">" & dt.Rows(0).Item("PT_NO") & "</div>")
-            sb.AppendLine("  <div id='lblPatName' style='font-weight: bold;color: rgb(11, 172, 248);'><span class='ClsPatName'>" & StrConv(dt.Rows(0).Item("PTC_PTNAME"), VbStrConv.ProperCase) & " </span></div>")
+            sb.AppendLine("<div id='lblPatId' " & "style='color: rgb(255, 0, 41);'" & ">" & System.Web.HttpUtility.HtmlEncode(dt.Rows(0).Item("PT_NO")) & "</div>")
+            sb.AppendLine("  <div id='lblPatName' style='font-weight: bold;color: rgb(11, 172, 248);'><span class='ClsPatName'>" & System.Web.HttpUtility.HtmlEncode(StrConv(dt.Rows(0).Item("PTC_PTNAME"), VbStrConv.ProperCase)) & " </span></div>")
             If Not IsDBNull(dt.Rows(0).Item("PTD_DOB")) Then
 
                 sb.AppendLine(" <div id='lblPatDOB'>" & IIf(dt.Rows(0).Item("PTC_SEX") = "F", "Female", IIf(dt.Rows(0).Item("PTC_SEX") = "M", "Male", IIf(dt.Rows(0).Item("PTC_SEX") = "T", "Transgender", IIf(dt.Rows(0).Item("PTC_SEX") = "O", "Other", "")))) & ", " & oGen.GetDateString(dt.Rows(0).Item("PTD_DOB"), "dd/MM/yyyy") & "</div>")
@@ -419,7 +419,7 @@ Public Class MRDAjaxRequest
             End If
             For Each drDoc As DataRow In dtDoc.Rows
                 DoctorText = drDoc("DOC_NAME").ToString()
-                sb.AppendLine("<li><a href=""javascript:InsertDoctors('" & drDoc("DO_CODE").ToString().Trim() & "','" & drDoc("DOC_NAME").ToString().Trim().Replace("'", "") & "');"">" & DoctorText & "</a></li>")
+                sb.AppendLine("<li><a href=""javascript:InsertDoctors('" & drDoc("DO_CODE").ToString().Trim() & "','" & drDoc("DOC_NAME").ToString().Trim().Replace("'", "") & "');"">" & System.Web.HttpUtility.HtmlEncode(DoctorText) & "</a></li>")
             Next
             If dtDoc.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
@@ -427,6 +427,7 @@ Public Class MRDAjaxRequest
             Response.Write(sb.ToString())
 
         Catch ex As Exception
+            oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
             dtDoc.Dispose()
         End Try
@@ -454,13 +455,14 @@ Public Class MRDAjaxRequest
             End If
             For Each drDoc As DataRow In dtDoc.Rows
                 DoctorText = drDoc("OUC_DESC").ToString()
-                sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertOutlet('" + drDoc("OU_CODE").ToString.Replace("'", "\'") + "','" & drDoc("OUC_DESC") & "');"">" & HighlightWord(drDoc("OUC_DESC").ToString, Word, Word) & "</a></li>")
+                sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertOutlet('" + drDoc("OU_CODE").ToString.Replace("'", "\'") + "','" & drDoc("OUC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(drDoc("OUC_DESC").ToString, Word, Word) & "</a></li>")
             Next
             If dtDoc.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
             End If
             Response.Write(sb.ToString())
         Catch ex As Exception
+            oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
             dtDoc.Dispose()
         End Try
@@ -499,15 +501,15 @@ Public Class MRDAjaxRequest
                     sb.AppendLine("</td>")
                     sb.AppendLine("<td>'" & dr("REQDATE") & "'")
                     sb.AppendLine("</td>")
-                    sb.AppendLine("<td>" + dr("PTNO").ToString() + " ")
+                    sb.AppendLine("<td>" + System.Web.HttpUtility.HtmlEncode(dr("PTNO").ToString()) + " ")
                     sb.AppendLine("</td>")
-                    sb.AppendLine("<td>" + dr("PTNAME").ToString + " ")
+                    sb.AppendLine("<td>" + System.Web.HttpUtility.HtmlEncode(dr("PTNAME").ToString) + " ")
                     sb.AppendLine("</td>")
-                    sb.AppendLine("<td>" + dr("REQBY").ToString + " ")
+                    sb.AppendLine("<td>" + System.Web.HttpUtility.HtmlEncode(dr("REQBY").ToString) + " ")
                     sb.AppendLine("</td>")
-                    sb.AppendLine("<td>" + dr("SESION").ToString() + " ")
+                    sb.AppendLine("<td>" + System.Web.HttpUtility.HtmlEncode(dr("SESION").ToString()) + " ")
                     sb.AppendLine("</td>")
-                    sb.AppendLine("<td>" + dr("RACK").ToString + " ")
+                    sb.AppendLine("<td>" + System.Web.HttpUtility.HtmlEncode(dr("RACK").ToString) + " ")
                     sb.AppendLine("</td>")
                     sb.AppendLine("</tr>")
                 Next
@@ -538,7 +540,7 @@ Public Class MRDAjaxRequest
                 sb.AppendLine("<Ul>")
             End If
             For Each dr As DataRow In dt.Rows
-                sb.AppendLine("<li><a href=""javascript:InsertSpeciality('" & dr("SP_CODE") & "','" & dr("SPC_DESC") & "');"">" & HighlightWord(dr("SPC_DESC").ToString, sWord, sWord) & "</a></li>")
+                sb.AppendLine("<li><a href=""javascript:InsertSpeciality('" & dr("SP_CODE") & "','" & dr("SPC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(dr("SPC_DESC").ToString, sWord, sWord) & "</a></li>")
             Next
             If dt.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
@@ -563,7 +565,7 @@ Public Class MRDAjaxRequest
                 sb.AppendLine("<Ul>")
             End If
             For Each dr As DataRow In dt.Rows
-                sb.AppendLine("<li><a href=""javascript:InsertRegion('" & dr("RG_CODE") & "','" & dr("RGC_DESC") & "');"">" & HighlightWord(dr("RGC_DESC").ToString, sWord, sWord) & "</a></li>")
+                sb.AppendLine("<li><a href=""javascript:InsertRegion('" & dr("RG_CODE") & "','" & dr("RGC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(dr("RGC_DESC").ToString, sWord, sWord) & "</a></li>")
             Next
             If dt.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
@@ -586,13 +588,14 @@ Public Class MRDAjaxRequest
                 sb.AppendLine("<Ul>")
             End If
             For Each dr As DataRow In dt.Rows
-                sb.AppendLine("<li><a href=""javascript:InsertDoctor('" & dr("DO_CODE") & "','" & dr("DOC_NAME") & "');"">" & HighlightWord(dr("DOC_NAME").ToString, sWord, sWord) & "</a></li>")
+                sb.AppendLine("<li><a href=""javascript:InsertDoctor('" & dr("DO_CODE") & "','" & dr("DOC_NAME").ToString.Replace("'", "\'") & "');"">" & HighlightWord(dr("DOC_NAME").ToString, sWord, sWord) & "</a></li>")
             Next
             If dt.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
             End If
             Response.Write(sb.ToString())
         Catch ex As Exception
+            oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
             dt.Dispose()
         End Try
@@ -612,7 +615,7 @@ Public Class MRDAjaxRequest
                 sb.AppendLine("<Ul>")
             End If
             For Each dr As DataRow In dt.Rows
-                sb.AppendLine("<li><a href=""javascript:InsertDsicAnalysis('" & dr("DT_CODE") & "','" & dr("DTC_DESC") & "');"">" & HighlightWord(dr("DTC_DESC").ToString, sWord, sWord) & "</a></li>")
+                sb.AppendLine("<li><a href=""javascript:InsertDsicAnalysis('" & dr("DT_CODE") & "','" & dr("DTC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(dr("DTC_DESC").ToString, sWord, sWord) & "</a></li>")
             Next
             If dt.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
@@ -620,6 +623,7 @@ Public Class MRDAjaxRequest
             Response.Write(sb.ToString())
 
         Catch ex As Exception
+            oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
             dt.Dispose()
         End Try
@@ -641,13 +645,14 @@ Public Class MRDAjaxRequest
                 sb.AppendLine("<Ul>")
             End If
             For Each dr As DataRow In dt.Rows
-                sb.AppendLine("<li><a href=""javascript:InsertICDCode('" & dr("IC_CODE") & "','" & dr("ICC_DESC") & "');"">" & HighlightWord(dr("IC_CODE").ToString, sFilter, sFilter) & "</a></li>")
+                sb.AppendLine("<li><a href=""javascript:InsertICDCode('" & dr("IC_CODE") & "','" & dr("ICC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(dr("IC_CODE").ToString, sFilter, sFilter) & "</a></li>")
             Next
             If dt.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
             End If
             Response.Write(sb.ToString())
         Catch ex As Exception
+            oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
             dt.Dispose()
         End Try
@@ -670,13 +675,14 @@ Public Class MRDAjaxRequest
                 sb.AppendLine("<Ul>")
             End If
             For Each dr As DataRow In dt.Rows
-                sb.AppendLine("<li><a href=""javascript:InsertICD('" & dr("IC_CODE") & "','" & dr("ICC_DESC") & "');"">" & HighlightWord(dr("ICC_DESC").ToString, sFilter, sFilter) & "</a></li>")
+                sb.AppendLine("<li><a href=""javascript:InsertICD('" & dr("IC_CODE") & "','" & dr("ICC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(dr("ICC_DESC").ToString, sFilter, sFilter) & "</a></li>")
             Next
             If dt.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
             End If
             Response.Write(sb.ToString())
         Catch ex As Exception
+            oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
             dt.Dispose()
         End Try
@@ -699,9 +705,9 @@ Public Class MRDAjaxRequest
             For Each drDoc As DataRow In dt.Rows
                 DoctorText = drDoc("DOC_NAME").ToString()
                 If Word <> "" Then
-                    sb.AppendLine("<li><a href=""javascript:InsertDoctors('" & drDoc("DO_CODE") & "','" & drDoc("DOC_NAME") & "');"">" & HighlightWord(drDoc("DOC_NAME").ToString, Word, Word.ToUpper) & "</a></li>")
+                    sb.AppendLine("<li><a href=""javascript:InsertDoctors('" & drDoc("DO_CODE") & "','" & drDoc("DOC_NAME").ToString.Replace("'", "\'") & "');"">" & HighlightWord(drDoc("DOC_NAME").ToString, Word, Word.ToUpper) & "</a></li>")
                 Else
-                    sb.AppendLine("<li><a href=""javascript:InsertDoctors('" & drDoc("DO_CODE") & "','" & drDoc("DOC_NAME") & "');"">" & DoctorText & "</a></li>")
+                    sb.AppendLine("<li><a href=""javascript:InsertDoctors('" & drDoc("DO_CODE") & "','" & drDoc("DOC_NAME").ToString.Replace("'", "\'") & "');"">" & System.Web.HttpUtility.HtmlEncode(DoctorText) & "</a></li>")
                 End If
             Next
             If dt.Rows.Count > 0 Then
@@ -710,6 +716,7 @@ Public Class MRDAjaxRequest
             Response.Write(sb.ToString())
 
         Catch ex As Exception
+            oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
             dt.Dispose()
         End Try

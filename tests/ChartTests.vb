@@ -43,9 +43,10 @@ Public Class ChartTests
     <Fact>
     Public Sub ChartLinePrintListsTheRequestsOldestFirst()
         Site.Sql("INSERT INTO PATIENT (PT_NO, PTC_PTNAME, PTC_SEX) VALUES (@p0, 'JOHN SMITH', 'M')", R)
-        Site.Sql("INSERT INTO MRDCHARTREQUEST VALUES (@p0, '2026-12-10 09:00', 'Ward 3', 'Morning', @p1), (@p0, '2026-12-01 14:00', 'Cardio OPD', 'Evening', @p2)", R, "NEW" & R, "OLD" & R)
+        Site.Sql("INSERT INTO MRDCHARTREQUEST VALUES (@p0, '2026-12-10 09:00', 'Ward 3 <ICU>', 'Morning', @p1), (@p0, '2026-12-01 14:00', 'Cardio OPD', 'Evening', @p2)", R, "NEW" & R, "OLD" & R)
         Dim print = Desk.Ask("MRD-ChartLinePrint")
         Assert.Contains("<td>'01/12/2026'", print)
+        Assert.Contains("<td>Ward 3 &lt;ICU&gt; ", print)
         Assert.True(print.IndexOf("OLD" & R) < print.IndexOf("NEW" & R) AndAlso print.IndexOf("OLD" & R) > 0)
     End Sub
 

@@ -32,19 +32,23 @@ Public Class LookupTests
         For i = 10 To 60
             Site.Sql("INSERT INTO ICDCODE VALUES (@p0, 'Some disease')", R & i)
         Next
-        Site.Sql("INSERT INTO ICDCODE VALUES (@p0, @p1)", "Z" & R, "Fever " & R)
+        Site.Sql("INSERT INTO ICDCODE VALUES (@p0, @p1)", "Z" & R, "Weil's fever " & R)
         Dim codes = Site.Codes(Desk.Ask("MRD-GetICDCodeList&DoCode=X&Favourite=false&Filter=" & R.ToLower()))
         Assert.Equal(50, codes.Length)
         Assert.Equal(R & "10", codes(0))
-        Assert.Equal({"Z" & R}, Site.Codes(Desk.Ask("MRD-GetICDCodeList&DoCode=X&Favourite=false&Filter=fever%20" & R)))
+        Dim fever = Desk.Ask("MRD-GetICDCodeList&DoCode=X&Favourite=false&Filter=fever%20" & R)
+        Assert.Equal({"Z" & R}, Site.Codes(fever))
+        Assert.Contains("','Weil\'s fever " & R & "')", fever)
     End Sub
 
     <Fact>
     Public Sub GetICDListsOnlyTheDoctorsFavouritesWhenAsked()
-        Site.Sql("INSERT INTO ICDCODE VALUES (@p0, @p2), (@p1, @p2)", R & "F1", R & "F2", "Hypertension " & R)
+        Site.Sql("INSERT INTO ICDCODE VALUES (@p0, @p2), (@p1, @p2)", R & "F1", R & "F2", "Bell's palsy " & R)
         Site.Sql("INSERT INTO ICDFAVOURITE VALUES (@p0, @p1), (@p2, @p3)", R & "DOC", R & "F2", R & "OTHER", R & "F1")
-        Assert.Equal({R & "F2"}, Site.Codes(Desk.Ask("MRD-GetICD&DoCode=" & R & "DOC&Favourite=true&Filter=hypertension%20" & R)))
-        Assert.Equal({R & "F1", R & "F2"}, Site.Codes(Desk.Ask("MRD-GetICD&DoCode=" & R & "DOC&Favourite=false&Filter=hypertension%20" & R)))
+        Assert.Equal({R & "F2"}, Site.Codes(Desk.Ask("MRD-GetICD&DoCode=" & R & "DOC&Favourite=true&Filter=palsy%20" & R)))
+        Dim all = Desk.Ask("MRD-GetICD&DoCode=" & R & "DOC&Favourite=false&Filter=palsy%20" & R)
+        Assert.Equal({R & "F1", R & "F2"}, Site.Codes(all))
+        Assert.Contains("','Bell\'s palsy " & R & "')", all)
     End Sub
 
     <Fact>

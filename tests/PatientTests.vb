@@ -60,6 +60,8 @@ Public Class PatientTests
         Assert.Contains("<div id='lblPatDOB'>Female</div>", card)
         Assert.Contains("<div id='lblPatAge'>Female, 5 Months, 12 Days</div>", card)
         Assert.Contains("src='../Img/nophoto.png'", card)
+        Site.Sql("INSERT INTO PATIENT (PT_NO, PTC_PTNAME, PTC_SEX) VALUES (@p0, 'BABY <TWIN A>', 'F')", R & "C3")
+        Assert.Contains("<span class='ClsPatName'>Baby &lt;Twin A&gt; </span>", Desk.Ask("MRD-LoadPatientInfo&pt_no=" & R & "C3"))
     End Sub
 
     <Fact>
