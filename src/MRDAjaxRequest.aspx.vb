@@ -73,7 +73,7 @@ Public Class MRDAjaxRequest
         Return OutCode
     End Function
 
-    Public Sub MRD_ChartOutlet(ByVal hocode As String, ByVal seachval As String)
+    Public Sub MRD_ChartOutlet(ByVal mhcode As String, ByVal searchval As String)
         Dim objChartDesk As New MRDChartIssueBLL
         Dim dtOutlet As New DataTable
         Dim sb As New System.Text.StringBuilder
@@ -87,10 +87,10 @@ Public Class MRDAjaxRequest
             Dim DirectChartIssueOnly As Boolean = MRDSettings.DirectChartIssueOnly
 
             If DirectChartIssueOnly = True Then
-                sSql = " OUTLET.OUC_MHCODE ='" & Replace(hocode, "'", "''") & "' and  OUTLET.OUC_DIRECTCHARTISSUEDesc like '%" & seachval.ToUpper.Replace("'", "''") & "%' order by OUTLET.OUC_DIRECTCHARTISSUEDesc "
+                sSql = " OUTLET.OUC_MHCODE ='" & Replace(mhcode, "'", "''") & "' and  OUTLET.OUC_DIRECTCHARTISSUEDesc like '%" & searchval.ToUpper.Replace("'", "''") & "%' order by OUTLET.OUC_DIRECTCHARTISSUEDesc "
                 dtOutlet = objChartDesk.GetOutlet(sSql, DirectChartIssueOnly)
             Else
-                sSql = " OUTLET.OUC_MHCODE ='" & Replace(hocode, "'", "''") & "' and  OUTLET.OUC_DESC like '%" & seachval.ToUpper.Replace("'", "''") & "%' order by OUC_DESC "
+                sSql = " OUTLET.OUC_MHCODE ='" & Replace(mhcode, "'", "''") & "' and  OUTLET.OUC_DESC like '%" & searchval.ToUpper.Replace("'", "''") & "%' order by OUC_DESC "
                 dtOutlet = objChartDesk.GetOutlet(sSql, DirectChartIssueOnly)
             End If
             If dtOutlet.Rows.Count > 0 Then
@@ -99,11 +99,11 @@ Public Class MRDAjaxRequest
             If DirectChartIssueOnly = True Then
 
                 For Each drOC As DataRow In dtOutlet.Rows
-                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertChartOutlet('" + drOC("OUC_DIRECTCHARTISSUEDesc").ToString.Replace("'", "\'") + "','" & drOC("OU_CODE") & "');"">" & HighlightWord(drOC("OUC_DIRECTCHARTISSUEDesc").ToString, seachval, seachval) & "</a></li>")
+                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertChartOutlet('" + drOC("OUC_DIRECTCHARTISSUEDesc").ToString.Replace("'", "\'") + "','" & drOC("OU_CODE") & "');"">" & HighlightWord(drOC("OUC_DIRECTCHARTISSUEDesc").ToString, searchval, searchval) & "</a></li>")
                 Next
             Else
                 For Each drOC As DataRow In dtOutlet.Rows
-                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertChartOutlet('" + drOC("OUC_DESC").ToString.Replace("'", "\'") + "','" & drOC("OU_CODE") & "');"">" & HighlightWord(drOC("OUC_DESC").ToString, seachval, seachval) & "</a></li>")
+                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertChartOutlet('" + drOC("OUC_DESC").ToString.Replace("'", "\'") + "','" & drOC("OU_CODE") & "');"">" & HighlightWord(drOC("OUC_DESC").ToString, searchval, searchval) & "</a></li>")
                 Next
             End If
             If dtOutlet.Rows.Count > 0 Then
@@ -723,7 +723,7 @@ Public Class MRDAjaxRequest
 
     End Sub
 
-    Public Sub MRD_GetStaffList(ByVal seachval As String)
+    Public Sub MRD_GetStaffList(ByVal searchval As String)
         Dim objChartDesk As New MRDChartIssueBLL
         Dim dtStaff As New DataTable
         Dim sb As New System.Text.StringBuilder
@@ -731,7 +731,7 @@ Public Class MRDAjaxRequest
 
         Try
 
-            sSql = "(UPPER(USERS.USC_REALNAME) LIKE '%" & seachval.ToUpper.Replace("'", "''") & "%' OR UPPER(USERS.USC_NAME) LIKE '%" & seachval.ToUpper.Replace("'", "''") & "%')"
+            sSql = "(UPPER(USERS.USC_REALNAME) LIKE '%" & searchval.ToUpper.Replace("'", "''") & "%' OR UPPER(USERS.USC_NAME) LIKE '%" & searchval.ToUpper.Replace("'", "''") & "%')"
 
             dtStaff = objChartDesk.GetMRDStaff(sSql)
 
@@ -740,7 +740,7 @@ Public Class MRDAjaxRequest
             End If
 
             For Each drStaff As DataRow In dtStaff.Rows
-                sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMRDStaff('" + drStaff("USC_REALNAME").ToString.Replace("'", "\'") + "');"">" + HighlightWord(drStaff("USC_REALNAME").ToString, seachval, seachval) + "</a></li>")
+                sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMRDStaff('" + drStaff("USC_REALNAME").ToString.Replace("'", "\'") + "');"">" + HighlightWord(drStaff("USC_REALNAME").ToString, searchval, searchval) + "</a></li>")
             Next
             If dtStaff.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
