@@ -437,34 +437,32 @@ Public Class MRDAjaxRequest
     Private Sub MRD_GetOulets(ByVal Word As String, Optional ByVal CallFrom As String = "")
         Dim oGeneral As New GenFunction
         Dim objChartDesk As New MRDRequestChartBLL
-        Dim dtDoc As New DataTable
+        Dim dtOutlet As New DataTable
         Dim sb As New StringBuilder
-        Dim DoctorText As String = ""
 
         Try
             If CallFrom = "MRD" Then
 
-                dtDoc = objChartDesk.GetOutlet(Word, "", True)
+                dtOutlet = objChartDesk.GetOutlet(Word, "", True)
             Else
-                dtDoc = objChartDesk.GetOutlet(Word, "", False)
+                dtOutlet = objChartDesk.GetOutlet(Word, "", False)
             End If
 
 
-            If dtDoc.Rows.Count > 0 Then
+            If dtOutlet.Rows.Count > 0 Then
                 sb.AppendLine("<Ul>")
             End If
-            For Each drDoc As DataRow In dtDoc.Rows
-                DoctorText = drDoc("OUC_DESC").ToString()
-                sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertOutlet('" + drDoc("OU_CODE").ToString.Replace("'", "\'") + "','" & drDoc("OUC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(drDoc("OUC_DESC").ToString, Word, Word) & "</a></li>")
+            For Each drOutlet As DataRow In dtOutlet.Rows
+                sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertOutlet('" + drOutlet("OU_CODE").ToString.Replace("'", "\'") + "','" & drOutlet("OUC_DESC").ToString.Replace("'", "\'") & "');"">" & HighlightWord(drOutlet("OUC_DESC").ToString, Word, Word) & "</a></li>")
             Next
-            If dtDoc.Rows.Count > 0 Then
+            If dtOutlet.Rows.Count > 0 Then
                 sb.AppendLine("</Ul>")
             End If
             Response.Write(sb.ToString())
         Catch ex As Exception
             oGeneral.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
-            dtDoc.Dispose()
+            dtOutlet.Dispose()
         End Try
 
     End Sub
