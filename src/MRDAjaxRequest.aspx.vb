@@ -12,10 +12,6 @@ Public Class MRDAjaxRequest
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
 
-        Dim PtNo As String = ""
-        Dim VSCSLNO As String = ""
-        Dim DoCode As String = ""
-        Dim Accomp As String = ""
         If Len(Session("UserCode")) <= 0 Then
             Response.Write("Session Expired.")
             Exit Sub
@@ -123,7 +119,6 @@ Public Class MRDAjaxRequest
         Dim dt As New DataTable
         Dim dtMessage As DataTable
         Dim objPatient As New PatientBLL
-        Dim dtPatient As New DataTable
         PatientNo = objPatient.PatientNumberConvert(PatientNo)
         dt = objPatientLink.GetPatientDetails(PatientNo)
         Dim dr As DataRow
@@ -215,7 +210,6 @@ Public Class MRDAjaxRequest
         Dim dtDiag As New DataTable
         Dim HoCode As String = CType(Session("HoCode"), String)
         Dim sb = New StringBuilder
-        Dim dtSettings As New DataTable
         Dim oSettings As New MRDSettingsBLL
         Dim oSettingsDto As New MRDSettingsDto
         Dim IncludeDM As Boolean
@@ -283,10 +277,8 @@ Public Class MRDAjaxRequest
         Dim Block As Integer
         Dim ObjMRDBLL As New MRDBLL()
         Dim dt As New DataTable
-        Dim dtDiag As DataTable
         Dim HoCode As String = CType(Session("HoCode"), String)
         Dim sb = New StringBuilder
-        Dim dtSettings As New DataTable
         Dim dtIpDiag As New DataTable
         Dim oSettings As New MRDSettingsBLL
         Dim oSettingsDto As New MRDSettingsDto
@@ -471,9 +463,6 @@ Public Class MRDAjaxRequest
         Dim oGeneral As New GenFunction
         Dim objChartDesk As New MRDRequestChartBLL
         Dim dt As New DataTable
-        Dim dtLinePrint As New DataTable
-
-        Dim HoCode As String = CType(Session("HoCode"), String)
         Dim sb = New StringBuilder
         Dim i As Integer = 0
         Try
@@ -528,8 +517,6 @@ Public Class MRDAjaxRequest
         Dim objMRDBLL As New MRDBLL
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        Dim phrText As String = ""
-        Dim refText As String = ""
 
         Try
             dt = objMRDBLL.GetSpeciality(sWord)
@@ -554,8 +541,6 @@ Public Class MRDAjaxRequest
         Dim objMRDBLL As New MRDBLL
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        Dim phrText As String = ""
-        Dim refText As String = ""
 
         Try
             dt = objMRDBLL.GetRegion(sWord)
@@ -633,8 +618,6 @@ Public Class MRDAjaxRequest
         Dim obj As New MRDBLL
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        Dim phrText As String = ""
-        Dim refText As String = ""
 
         Try
             dt = obj.GetICDCodes(DoCode, bFavourite, "", sFilter, 50, "")
@@ -663,8 +646,6 @@ Public Class MRDAjaxRequest
         Dim obj As New MRDBLL
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        Dim phrText As String = ""
-        Dim refText As String = ""
 
         Try
             dt = obj.GetICDCodes(DoCode, bFavourite, "", sFilter, 50, "")
